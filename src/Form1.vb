@@ -150,6 +150,9 @@ Public Class Form1
         Do
 
             Try
+                ' Application.Exit disposes the form without ending this loop, so the program
+                ' ends here.
+                If IsDisposed Then End
                 If dxfg = 1 Then Exit Do
 
                 Select Case flipfg
