@@ -16,7 +16,7 @@ End Class
 
 Public Class DirectDraw7
     Private window As Control
-    Private displaySize As New Size(640, 480)
+    Private displaySize As Size
 
     Public Sub SetCooperativeLevel(ByVal hdl As Integer, ByVal flags As CONST_DDSCLFLAGS)
         window = Control.FromHandle(New IntPtr(hdl))
@@ -41,7 +41,7 @@ Public Class DirectDraw7
             Return New DirectDrawSurface7(Blank(dd.lWidth, dd.lHeight), Nothing)
         End If
         Dim primary As New DirectDrawSurface7(Blank(displaySize.Width, displaySize.Height), window)
-        If (dd.lFlags And CONST_DDSURFACEDESCFLAGS.DDSD_BACKBUFFERCOUNT) <> 0 AndAlso dd.lBackBufferCount > 0 Then
+        If dd.lBackBufferCount > 0 Then
             primary.backBuffer = New DirectDrawSurface7(Blank(displaySize.Width, displaySize.Height), Nothing)
         End If
         Return primary
@@ -50,15 +50,10 @@ Public Class DirectDraw7
     ' Reads the BMP file, stretched to the described size; a missing file raises an error.
     Public Function CreateSurfaceFromFile(ByVal file As String, ByRef dd As DDSURFACEDESC2) As DirectDrawSurface7
         Using stream As New FileStream(file, FileMode.Open, FileAccess.Read), picture As New Bitmap(stream)
-            If (dd.lFlags And CONST_DDSURFACEDESCFLAGS.DDSD_WIDTH) = 0 Then dd.lWidth = picture.Width
-            If (dd.lFlags And CONST_DDSURFACEDESCFLAGS.DDSD_HEIGHT) = 0 Then dd.lHeight = picture.Height
-            Dim image As Bitmap = Blank(dd.lWidth, dd.lHeight)
-            Using g As Graphics = Graphics.FromImage(image)
-                g.InterpolationMode = Drawing2D.InterpolationMode.NearestNeighbor
-                g.PixelOffsetMode = Drawing2D.PixelOffsetMode.Half
-                g.DrawImage(picture, New Rectangle(0, 0, dd.lWidth, dd.lHeight))
-            End Using
-            Return New DirectDrawSurface7(image, Nothing)
+            Dim surface As New DirectDrawSurface7(Blank(dd.lWidth, dd.lHeight), Nothing)
+            surface.Copy(New RECT With {.Right = dd.lWidth, .Bottom = dd.lHeight}, New DirectDrawSurface7(picture, Nothing), _
+                         New RECT With {.Right = picture.Width, .Bottom = picture.Height}, False)
+            Return surface
         End Using
     End Function
 
@@ -145,7 +140,7 @@ Public Class DirectDrawSurface7
         Copy(r, backBuffer, r, False)
     End Sub
 
-    Private Sub Copy(ByVal destRect As RECT, ByVal source As DirectDrawSurface7, ByVal srcRect As RECT, ByVal keyed As Boolean)
+    Friend Sub Copy(ByVal destRect As RECT, ByVal source As DirectDrawSurface7, ByVal srcRect As RECT, ByVal keyed As Boolean)
         If destRect.Right <= destRect.Left Or destRect.Bottom <= destRect.Top Then Exit Sub
         If srcRect.Right <= srcRect.Left Or srcRect.Bottom <= srcRect.Top Then Exit Sub
         Using g As Graphics = Graphics.FromImage(image)
