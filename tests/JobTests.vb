@@ -182,7 +182,8 @@ Public Class JobTests
                 If Not p.HasExited Then p.Kill()
             Next
             Assert.True(ended)
-            Assert.Equal("", game.StandardError.ReadToEnd())
+            ' Mono's own X input-method setup prints this line at start now and then, whatever follows.
+            Assert.Equal("", game.StandardError.ReadToEnd().Replace("Could not set X locale modifiers" & vbLf, ""))
             Assert.Equal(0, game.ExitCode)
         End Using
     End Sub
