@@ -34,12 +34,16 @@ Public MustInherit Class GameTest
         Return Field(f, name)
     End Function
 
+    Protected Function Sound(ByVal buffer As Integer) As DxVBLib.DirectSoundBuffer
+        Return CType(Item("DS_Buffer"), DxVBLib.DirectSoundBuffer())(buffer)
+    End Function
+
     Protected Function Playing(ByVal buffer As Integer) As Boolean
-        Return Field(CType(Item("DS_Buffer"), Array).GetValue(buffer), "playing")
+        Return Field(Sound(buffer), "playing")
     End Function
 
     Protected Function Looping(ByVal buffer As Integer) As Boolean
-        Return Field(CType(Item("DS_Buffer"), Array).GetValue(buffer), "looping")
+        Return Field(Sound(buffer), "looping")
     End Function
 
     Protected Function TimerOf(ByVal name As String) As Timers.Timer

@@ -17,11 +17,11 @@ Public Class JobTests
             For Each surface In {"PrimDD", "SecDD", "RecDD", "ChipDD", "BackDD", "TimebarDD", "MoziDD", "Mozi2DD", "BreakDD", "ResultDD"}
                 Assert.NotNull(Field(game, surface))
             Next
-            Dim sounds = CType(Field(game, "DS_Buffer"), Array)
+            Dim sounds = CType(Field(game, "DS_Buffer"), DxVBLib.DirectSoundBuffer())
             For buffer = 0 To 5
-                Assert.NotNull(sounds.GetValue(buffer))
+                Assert.NotNull(sounds(buffer))
             Next
-            Assert.True(Field(sounds.GetValue(0), "playing"))
+            Assert.True(Field(sounds(0), "playing"))
             Assert.Equal(4, Field(game, "playfg"))
             Assert.Equal(1032, Field(game, "Count"))
         End Using
@@ -121,18 +121,20 @@ Public Class JobTests
 
     <Fact>
     Public Sub SpacePausesAndResumes()
+        SetField(f, "playfg", 2)
+        Key(Keys.Space)
+        Assert.Equal(0, Item("playfg"))
+        Assert.True(Playing(5) And Looping(5) And TimerOf("ProTimer").Enabled And TimerOf("ProTimer2").Enabled)
         Key(Keys.Space)
         Assert.Equal(2, Item("playfg"))
         Assert.False(Playing(5) Or TimerOf("ProTimer").Enabled Or TimerOf("ProTimer2").Enabled)
         f.blt()
-        Key(Keys.Space)
-        Assert.Equal(0, Item("playfg"))
-        Assert.True(Playing(5) And Looping(5) And TimerOf("ProTimer").Enabled And TimerOf("ProTimer2").Enabled)
     End Sub
 
     <Fact>
     Public Sub EmptyBarEndsTheGameAndRanksTheScore()
         CType(Item("hiscore"), String(,))(0, 0) = "1000"
+        Sound(5).Play(DxVBLib.CONST_DSBPLAYFLAGS.DSBPLAY_LOOPING)
         SetField(f, "score", 500)
         SetField(f, "T_Count", 1)
         Run(f, "ProTimer_Tick", Nothing, Nothing)
@@ -192,6 +194,7 @@ Public Class JobTests
     Public Sub FocusLossSuspendsAndALaterReturnResumes()
         Dim chips = Item("ChipDD")
         SetField(f, "playfg", 4)
+        Sound(4).Play(DxVBLib.CONST_DSBPLAYFLAGS.DSBPLAY_LOOPING)
         Run(f, "Form1_Deactivate", f, EventArgs.Empty)
         Assert.True(Item("dxfg") = 1 And Not Playing(4))
         ' Posted now, this runs in the frame loop of the first return that is let through.
