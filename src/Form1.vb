@@ -599,8 +599,10 @@ Public Class Form1
                 Case ControlChars.Cr
                     ProTimer3.Stop()
                     hiscore(HS_check, 0) = score
-                    ' Drops the blinking cursor so it is not saved as part of the name.
+                    ' Drops the blinking cursor so it is not saved as part of the name, nor taken
+                    ' for one at the next game's Enter.
                     If mozi_i = 1 Then KeyBuf = Mid(KeyBuf, 1, KeyBuf.Length - 1)
+                    mozi_i = 0
                     hiscore(HS_check, 1) = KeyBuf
                     hiscore(HS_check, 2) = Level
                     hiscore(HS_check, 3) = Max_rensa
@@ -615,6 +617,7 @@ Public Class Form1
                     If name_i = 0 Then
                     ElseIf name_i = 1 Then
                         KeyBuf = ""
+                        mozi_i = 0
                         name_i = 0
                     Else
                         KeyBuf = Mid(KeyBuf, 1, name_i - 1)
