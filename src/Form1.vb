@@ -183,6 +183,7 @@ Public Class Form1
                 Application.DoEvents()
 
             Catch
+                dxfg = 1
                 timeEndPeriod(1)
                 EndProgram()
                 Application.Exit()
