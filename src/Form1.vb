@@ -522,7 +522,7 @@ Public Class Form1
     Private Sub keys_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
 
         If (GetAsyncKeyState(17) And GetAsyncKeyState(18)) Then
-            timeBeginPeriod(1)
+            timeEndPeriod(1)
             EndProgram()
             Application.Exit()
         End If
@@ -535,7 +535,7 @@ Public Class Form1
                 keybd_event(VK_SEPARATOR, 0, KEYEVENTF_KEYUP, 0)
 
             Case Keys.Escape
-                timeBeginPeriod(1)
+                timeEndPeriod(1)
                 EndProgram()
                 Application.Exit()
 
