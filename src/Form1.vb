@@ -16,7 +16,7 @@ Public Class Form1
     End Function
     Public Declare Function UnregisterHotKey Lib "user32" (ByVal hwnd As IntPtr, ByVal id As Integer) As Integer
     Public Declare Function GetKeyState Lib "user32" (ByVal nVirtKey As Long) As Integer
-    Public Declare Sub keybd_event Lib "user32" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Long, ByVal dwExtraInfo As Long)
+    Public Declare Sub keybd_event Lib "user32" (ByVal bVk As Byte, ByVal bScan As Byte, ByVal dwFlags As Integer, ByVal dwExtraInfo As IntPtr)
     Declare Function GetAsyncKeyState Lib "user32" (ByVal vKey As Integer) As Integer
 
     Private Const MOD_ALT As Integer = &H1

@@ -72,7 +72,7 @@ int GetAsyncKeyState(int vk)
 }
 
 /* user32: presses the key, or releases it with KEYEVENTF_KEYUP (2). */
-void keybd_event(unsigned char vk, unsigned char scan, int64_t flags, int64_t extra)
+void keybd_event(unsigned char vk, unsigned char scan, unsigned int flags, uintptr_t extra)
 {
     Display *d = display();
     KeySym syms[2];
