@@ -556,7 +556,9 @@ Public Class Form1
                     ProTimer2.Start()
                 End If
 
-            Case CInt(e.Alt = True)
+            ' A key pressed with Alt alone held, Alt itself aside, suspends the game; Ctrl+Alt is
+            ' the quit above.
+            Case If(e.Modifiers = Keys.Alt And e.KeyCode <> Keys.Menu, e.KeyCode, -1)
                 dxfg = 1
                 EndProgram()
                 Me.WindowState = FormWindowState.Minimized
