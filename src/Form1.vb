@@ -503,6 +503,7 @@ Public Class Form1
         d_rensa = 0
         Max_rensa = 0
         KeyBuf = ""
+        mozi_i = 0
         Level = 1
         T_Count = Def_Count
         Keika = 0
@@ -602,10 +603,8 @@ Public Class Form1
                 Case ControlChars.Cr
                     ProTimer3.Stop()
                     hiscore(HS_check, 0) = score
-                    ' Drops the blinking cursor so it is not saved as part of the name, nor taken
-                    ' for one at the next game's Enter.
+                    ' Drops the blinking cursor so it is not saved as part of the name.
                     If mozi_i = 1 Then KeyBuf = Mid(KeyBuf, 1, KeyBuf.Length - 1)
-                    mozi_i = 0
                     hiscore(HS_check, 1) = KeyBuf
                     hiscore(HS_check, 2) = Level
                     hiscore(HS_check, 3) = Max_rensa
