@@ -60,6 +60,7 @@ Public Class Form1
     ''' </summary>
     Private hiscore(9, 3) As String
     Private KeyBuf As String
+    Private KeyLock As New Object
     Private HS_fn As String = "hiscore.txt"
 
     Private Def_Count As Integer = 150
@@ -68,7 +69,8 @@ Public Class Form1
     Private b_count As Integer = 5
     ''' <summary>
     ''' Elapsed handlers run on thread-pool threads, alongside LoopBlt on the UI thread. ProTimer
-    ''' drains the bar, ProTimer2 counts seconds, and ProTimer3 blinks the name cursor.
+    ''' drains the bar, ProTimer2 counts seconds, and ProTimer3 blinks the name cursor. T_Count
+    ''' changes through Interlocked, and KeyBuf and mozi_i under KeyLock.
     ''' </summary>
     Private ProTimer As New System.Timers.Timer(500)
     Private ProTimer2 As New System.Timers.Timer(1000)
@@ -599,78 +601,80 @@ Public Class Form1
             Dim i As Integer
             Dim code, nameWidth As Integer
 
-            Select Case e.KeyChar
-                Case ControlChars.Cr
-                    ProTimer3.Stop()
-                    hiscore(HS_check, 0) = score
-                    ' Drops the blinking cursor so it is not saved as part of the name.
-                    If mozi_i = 1 Then KeyBuf = Mid(KeyBuf, 1, KeyBuf.Length - 1)
-                    hiscore(HS_check, 1) = KeyBuf
-                    hiscore(HS_check, 2) = Level
-                    hiscore(HS_check, 3) = Max_rensa
-                    SaveFile()
-                    name_i = 0
-
-                    Count = 1024
-                    playfg = 4
-                    DS_Buffer(4).SetCurrentPosition(0)
-                    DS_Buffer(4).Play(DxVBLib.CONST_DSBPLAYFLAGS.DSBPLAY_LOOPING)
-                Case ControlChars.Back
-                    If name_i = 0 Then
-                    ElseIf name_i = 1 Then
-                        KeyBuf = ""
-                        mozi_i = 0
+            SyncLock KeyLock
+                Select Case e.KeyChar
+                    Case ControlChars.Cr
+                        ProTimer3.Stop()
+                        hiscore(HS_check, 0) = score
+                        ' Drops the blinking cursor so it is not saved as part of the name.
+                        If mozi_i = 1 Then KeyBuf = Mid(KeyBuf, 1, KeyBuf.Length - 1)
+                        hiscore(HS_check, 1) = KeyBuf
+                        hiscore(HS_check, 2) = Level
+                        hiscore(HS_check, 3) = Max_rensa
+                        SaveFile()
                         name_i = 0
-                    Else
-                        KeyBuf = Mid(KeyBuf, 1, name_i - 1)
-                        mozi_i = 0
-                        name_i -= 1
-                    End If
-                ' Commas are dropped because the score file is comma-separated.
-                Case ","c
-                Case ControlChars.Tab
-                Case Else
-                    If name_i = 0 Then
-                        Ks = e.KeyChar.ToString
-                    Else
-                        If mozi_i = 0 Then
-                            Ks = KeyBuf & e.KeyChar.ToString
-                        Else
-                            Ks = Mid(KeyBuf, 1, name_i) & e.KeyChar.ToString
-                            mozi_i = 0
-                        End If
-                    End If
-                    mozi_i = 0
-                    Ck_s = Ks
-                    ' Width is recounted over the whole name. Characters whose Asc code is outside
-                    ' 0 to 255 count 2, others 1, and the total must stay under 15. Example: seven
-                    ' double-width characters use 14, so an eighth is refused.
-                    For i = 1 To Len(Ck_s)
-                        code = Asc(Mid(Ck_s, i, 1))
-                        If code < 0 Or code > 255 Then
-                            If nameWidth + 2 < 15 Then
-                                nameWidth += 2
-                                name_i = i
-                                KeyBuf = Mid(Ks, 1, i)
-                            Else
-                                name_i = i - 1
-                                KeyBuf = Mid(Ks, 1, i - 1)
-                                Exit Select
-                            End If
-                        Else
-                            If nameWidth + 1 < 15 Then
-                                nameWidth += 1
-                                name_i = i
-                                KeyBuf = Mid(Ks, 1, i)
-                            Else
-                                name_i = i - 1
-                                KeyBuf = Mid(Ks, 1, i - 1)
-                                Exit Select
-                            End If
-                        End If
-                    Next
 
-            End Select
+                        Count = 1024
+                        playfg = 4
+                        DS_Buffer(4).SetCurrentPosition(0)
+                        DS_Buffer(4).Play(DxVBLib.CONST_DSBPLAYFLAGS.DSBPLAY_LOOPING)
+                    Case ControlChars.Back
+                        If name_i = 0 Then
+                        ElseIf name_i = 1 Then
+                            KeyBuf = ""
+                            mozi_i = 0
+                            name_i = 0
+                        Else
+                            KeyBuf = Mid(KeyBuf, 1, name_i - 1)
+                            mozi_i = 0
+                            name_i -= 1
+                        End If
+                    ' Commas are dropped because the score file is comma-separated.
+                    Case ","c
+                    Case ControlChars.Tab
+                    Case Else
+                        If name_i = 0 Then
+                            Ks = e.KeyChar.ToString
+                        Else
+                            If mozi_i = 0 Then
+                                Ks = KeyBuf & e.KeyChar.ToString
+                            Else
+                                Ks = Mid(KeyBuf, 1, name_i) & e.KeyChar.ToString
+                                mozi_i = 0
+                            End If
+                        End If
+                        mozi_i = 0
+                        Ck_s = Ks
+                        ' Width is recounted over the whole name. Characters whose Asc code is outside
+                        ' 0 to 255 count 2, others 1, and the total must stay under 15. Example: seven
+                        ' double-width characters use 14, so an eighth is refused.
+                        For i = 1 To Len(Ck_s)
+                            code = Asc(Mid(Ck_s, i, 1))
+                            If code < 0 Or code > 255 Then
+                                If nameWidth + 2 < 15 Then
+                                    nameWidth += 2
+                                    name_i = i
+                                    KeyBuf = Mid(Ks, 1, i)
+                                Else
+                                    name_i = i - 1
+                                    KeyBuf = Mid(Ks, 1, i - 1)
+                                    Exit Select
+                                End If
+                            Else
+                                If nameWidth + 1 < 15 Then
+                                    nameWidth += 1
+                                    name_i = i
+                                    KeyBuf = Mid(Ks, 1, i)
+                                Else
+                                    name_i = i - 1
+                                    KeyBuf = Mid(Ks, 1, i - 1)
+                                    Exit Select
+                                End If
+                            End If
+                        Next
+
+                End Select
+            End SyncLock
         End If
 
     End Sub
@@ -735,7 +739,7 @@ Public Class Form1
     End Sub
 
     Private Sub ProTimer_Tick(ByVal source As Object, ByVal e As System.Timers.ElapsedEventArgs)
-        T_Count -= CountDown
+        Threading.Interlocked.Add(T_Count, -CountDown)
         If T_Count <= 0 Then
             Dim tfg_a As Integer
             ProTimer.Stop()
@@ -823,13 +827,15 @@ Public Class Form1
     Private Sub ProTimer3_Tick(ByVal source As Object, ByVal e As System.Timers.ElapsedEventArgs)
         ' mozi_i records whether the blinking "_" is currently appended; keys_KeyPress relies on
         ' it to strip the cursor before editing or saving.
-        If mozi_i = 0 Then
-            mozi_i = 1
-            KeyBuf += "_"
-        Else
-            mozi_i = 0
-            KeyBuf = Mid(KeyBuf, 1, KeyBuf.Length - 1)
-        End If
+        SyncLock KeyLock
+            If mozi_i = 0 Then
+                mozi_i = 1
+                KeyBuf += "_"
+            Else
+                mozi_i = 0
+                KeyBuf = Mid(KeyBuf, 1, KeyBuf.Length - 1)
+            End If
+        End SyncLock
     End Sub
     Public Sub EndProgram()
 
@@ -1690,7 +1696,7 @@ Public Class Form1
         ' running, the level rises and the bar restarts at 3 with 150 banked, refilling to 153
         ' over the next 150 frames.
         If T_up_Count <> 0 And T_Count <> 400 Then
-            T_Count += 1
+            Threading.Interlocked.Increment(T_Count)
             T_up_Count -= 1
         ElseIf T_Count = 400 Then
             T_up_Count = 0
