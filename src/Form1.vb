@@ -524,7 +524,7 @@ Public Class Form1
     '機動系
     Private Sub keys_KeyDown(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles MyBase.KeyDown
 
-        If (GetAsyncKeyState(17) And GetAsyncKeyState(18)) Then
+        If (GetAsyncKeyState(VK_CONTROL) And GetAsyncKeyState(Keys.Menu)) Then
             timeEndPeriod(1)
             EndProgram()
             Application.Exit()
@@ -1268,10 +1268,7 @@ Public Class Form1
                         r1.Right = r1.Left + 48
                         r2.Left = haiti(i, j) * 48
                         r2.Right = r2.Left + 48
-                        ' VK_CONTROL is used here only for its value 17, which as BltFast flags is
-                        ' DDBLTFAST_SRCCOLORKEY plus DDBLTFAST_WAIT, so pixels matching the chip's
-                        ' color key are skipped.
-                        SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, VK_CONTROL)
+                        SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     Next
                 Next
             ElseIf delfg = 1 Then
@@ -1362,9 +1359,9 @@ Public Class Form1
                     r.Left = 381
                     r.Top = 234
                     ck2 = 28
-                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     ck2 = 29
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     ck2 = 30
                 ElseIf Pos_X > 240 And Pos_X < 396 And Pos_Y > 298 And Pos_Y < 348 Then
                     ck2 = 31
@@ -1374,9 +1371,9 @@ Public Class Form1
                     r.Left = 396
                     r.Top = 298
                     ck2 = 33
-                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     ck2 = 34
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     ck2 = 35
                 ElseIf Pos_X > 271 And Pos_X < 362 And Pos_Y > 362 And Pos_Y < 412 Then
                     ck2 = 36
@@ -1386,9 +1383,9 @@ Public Class Form1
                     r.Left = 362
                     r.Top = 362
                     ck2 = 38
-                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     ck2 = 39
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                 End If
             End If
 
@@ -1475,7 +1472,7 @@ Public Class Form1
                         End If
                         r2.Left = haiti(i, j) * 48
                         r2.Right = r2.Left + 48
-                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     Next
                 Next
                 ' The move takes 48 / ScrollStep = 6 frames and ends only when ScrollStep * Count
@@ -1508,7 +1505,7 @@ Public Class Form1
                         End If
                         r2.Left = haiti(i, j) * 48
                         r2.Right = r2.Left + 48
-                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     Next
                 Next
                 If ScrollStep * Count = 48 Then
@@ -1551,7 +1548,7 @@ Public Class Form1
                     r.Left = i * 48 + 37
                     r2.Left = haiti(i, j) * 48
                     r2.Right = r2.Left + 48
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                 End If
             Next
         Next
@@ -1590,7 +1587,7 @@ Public Class Form1
                 If BallMove(i, j) <> 0 Then
                     r.Top = j * 48 + 35 + (ScrollStep * CInt(Count))
                     bo = 1
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                     If ScrollStep * CInt(Count) Mod 48 = 0 Then
                         BallMove(i, j) -= 1
                         If BallMove(i, j) = 0 Then
@@ -1602,7 +1599,7 @@ Public Class Form1
 
                 ElseIf els(i, j) = 0 Then
                     r.Top = j * 48 + 35
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
 
                 End If
             Next
@@ -1634,7 +1631,7 @@ Public Class Form1
                     r2.Bottom = 48
                     r.Top = 35
 
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
 
                     If ScrollStep * CInt(Count) Mod 48 = 0 Then
                         FollMove(i, j) -= 1
@@ -1665,7 +1662,7 @@ Public Class Form1
                             els(i, (ScrollStep * CInt(Count)) \ 48 + j - 8) = 0
                         End If
                     End If
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, VK_CONTROL)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
                 End If
             Next
         Next
@@ -1724,7 +1721,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, VK_CONTROL)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         Next
 
         'レベル
@@ -1736,7 +1733,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, VK_CONTROL)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         Next
 
         '連鎖数		
@@ -1748,7 +1745,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, VK_CONTROL)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         Next
 
         ' Bomb数
@@ -1760,7 +1757,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, VK_CONTROL)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         Next
     End Sub
 
@@ -1782,16 +1779,16 @@ Public Class Form1
         r.Left = 816
         r.Right = 864
         r.Bottom = 48
-        SecDD.BltFast((pX * 48) + 37, (pY * 48) + 35, ChipDD, r, VK_CONTROL)
+        SecDD.BltFast((pX * 48) + 37, (pY * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         r.Left = 912
         r.Right = 960
-        SecDD.BltFast((pX * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, VK_CONTROL)
+        SecDD.BltFast((pX * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         r.Left = 864
         r.Right = 912
-        SecDD.BltFast(((pX + 1) * 48) + 37, (pY * 48) + 35, ChipDD, r, VK_CONTROL)
+        SecDD.BltFast(((pX + 1) * 48) + 37, (pY * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
         r.Left = 960
         r.Right = 1008
-        SecDD.BltFast(((pX + 1) * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, VK_CONTROL)
+        SecDD.BltFast(((pX + 1) * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
     End Sub
 
     Public Sub ready_blt()
@@ -1836,7 +1833,7 @@ Public Class Form1
                     ProTimer.Start()
                 End If
         End Select
-        SecDD.BltFast(r1.Left, r1.Top, Mozi2DD, r2, VK_CONTROL)
+        SecDD.BltFast(r1.Left, r1.Top, Mozi2DD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
     End Sub
 
     Public Sub Break_blt()
@@ -1932,7 +1929,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, VK_CONTROL)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
             Next
         End If
 
@@ -1947,7 +1944,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, VK_CONTROL)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
             Next
         End If
 
@@ -1962,7 +1959,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, VK_CONTROL)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
             Next
         End If
 
@@ -1976,7 +1973,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, VK_CONTROL)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
             Next
         End If
 
