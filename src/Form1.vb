@@ -533,7 +533,6 @@ Public Class Form1
         Select Case e.KeyCode
             Case Keys.ProcessKey
                 Me.ImeMode = Windows.Forms.ImeMode.Off
-                Const VK_SEPARATOR = &H6C
                 keybd_event(VK_SEPARATOR, 0, 0, 0)
                 keybd_event(VK_SEPARATOR, 0, KEYEVENTF_KEYUP, 0)
 
@@ -699,7 +698,7 @@ Public Class Form1
                 If kaiten(0) = 7 Then kaiten(0) = 6
                 If kaiten(1) = 7 Then kaiten(1) = 6
                 DS_Buffer(1).SetCurrentPosition(0)
-                DS_Buffer(1).Play(0)
+                DS_Buffer(1).Play(DxVBLib.CONST_DSBPLAYFLAGS.DSBPLAY_DEFAULT)
 
 
             ElseIf Pos_X > 444 And Pos_X < 613 And Pos_Y > 368 And Pos_Y < 427 Then
