@@ -1584,14 +1584,14 @@ Public Class Form1
                 ' crossed lowers its counter. At zero its value is written to the landing cell,
                 ' which is unmarked, and its start cell is marked so it is not drawn in place.
                 If BallMove(i, j) <> 0 Then
-                    r.Top = j * 48 + 35 + (ScrollStep * CInt(Count))
+                    r.Top = j * 48 + 35 + (ScrollStep * Count)
                     bo = 1
                     SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
-                    If ScrollStep * CInt(Count) Mod 48 = 0 Then
+                    If ScrollStep * Count Mod 48 = 0 Then
                         BallMove(i, j) -= 1
                         If BallMove(i, j) = 0 Then
-                            haiti(i, j + CInt(ScrollStep * Count \ 48)) = d_haiti(i, j + CInt(ScrollStep * Count \ 48))
-                            els(i, j + CInt(ScrollStep * Count \ 48)) = 0
+                            haiti(i, j + ScrollStep * Count \ 48) = d_haiti(i, j + ScrollStep * Count \ 48)
+                            els(i, j + ScrollStep * Count \ 48) = 0
                             els(i, j) = 1
                         End If
                     End If
@@ -1615,16 +1615,16 @@ Public Class Form1
                 ' Refill balls sit above the board at virtual row j - 8. While a ball's lower edge
                 ' crosses the top row it is drawn clipped at y = 35, showing its bottom shift px.
                 ' Example: j = 7 at Count 3 shows the bottom 24 px.
-                If FollMove(i, j) <> 0 AndAlso ScrollStep * CInt(Count) / 48 + j > 7 AndAlso ScrollStep * CInt(Count) / 48 + j <= 8 Then
+                If FollMove(i, j) <> 0 AndAlso ScrollStep * Count / 48 + j > 7 AndAlso ScrollStep * Count / 48 + j <= 8 Then
 
                     bo = 1
                     Dim shift As Integer
-                    If ScrollStep * CInt(Count) > 48 Then
-                        shift = ScrollStep * CInt(Count) Mod 48
+                    If ScrollStep * Count > 48 Then
+                        shift = ScrollStep * Count Mod 48
                         If shift = 0 Then shift = 48
 
                     Else
-                        shift = ScrollStep * CInt(Count)
+                        shift = ScrollStep * Count
                     End If
                     r2.Top = 48 - shift
                     r2.Bottom = 48
@@ -1632,7 +1632,7 @@ Public Class Form1
 
                     SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
 
-                    If ScrollStep * CInt(Count) Mod 48 = 0 Then
+                    If ScrollStep * Count Mod 48 = 0 Then
                         FollMove(i, j) -= 1
                         ' Balls above this one are not drawn yet, so their counters are lowered
                         ' here. Each whole-cell step thus lowers every pending counter in the
@@ -1643,22 +1643,22 @@ Public Class Form1
                             End If
                         Next
                         If FollMove(i, j) = 0 Then
-                            haiti(i, ScrollStep * CInt(Count) \ 48 + j - 8) = FollBall(i, j)
-                            els(i, ScrollStep * CInt(Count) \ 48 + j - 8) = 0
+                            haiti(i, ScrollStep * Count \ 48 + j - 8) = FollBall(i, j)
+                            els(i, ScrollStep * Count \ 48 + j - 8) = 0
                         End If
 
                     End If
 
-                ElseIf FollMove(i, j) <> 0 AndAlso (ScrollStep * CInt(Count)) / 48 + j > 8 Then
+                ElseIf FollMove(i, j) <> 0 AndAlso (ScrollStep * Count) / 48 + j > 8 Then
                     bo = 1
                     r2.Top = 0
                     r2.Bottom = 48
-                    r.Top = (ScrollStep * CInt(Count)) - ((8 - j) * 48) + 35
-                    If ScrollStep * CInt(Count) Mod 48 = 0 Then
+                    r.Top = (ScrollStep * Count) - ((8 - j) * 48) + 35
+                    If ScrollStep * Count Mod 48 = 0 Then
                         FollMove(i, j) -= 1
                         If FollMove(i, j) = 0 Then
-                            haiti(i, (ScrollStep * CInt(Count)) \ 48 + j - 8) = FollBall(i, j)
-                            els(i, (ScrollStep * CInt(Count)) \ 48 + j - 8) = 0
+                            haiti(i, (ScrollStep * Count) \ 48 + j - 8) = FollBall(i, j)
+                            els(i, (ScrollStep * Count) \ 48 + j - 8) = 0
                         End If
                     End If
                     SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
