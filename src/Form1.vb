@@ -596,7 +596,7 @@ Public Class Form1
     Private Sub keys_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles MyBase.KeyPress
         ' Name entry opens only in game over, after the result animation passes count2 3720.
         If playfg = 3 AndAlso count2 > 3720 Then
-            Dim Ks, Ck_s As String
+            Dim Ks As String
             Dim i As Integer
             Dim code, nameWidth As Integer
 
@@ -643,12 +643,11 @@ Public Class Form1
                             End If
                         End If
                         mozi_i = 0
-                        Ck_s = Ks
                         ' Width is recounted over the whole name. Characters whose Asc code is outside
                         ' 0 to 255 count 2, others 1, and the total must stay under 15. Example: seven
                         ' double-width characters use 14, so an eighth is refused.
-                        For i = 1 To Len(Ck_s)
-                            code = Asc(Mid(Ck_s, i, 1))
+                        For i = 1 To Len(Ks)
+                            code = Asc(Mid(Ks, i, 1))
                             If code < 0 Or code > 255 Then
                                 If nameWidth + 2 < 15 Then
                                     nameWidth += 2
