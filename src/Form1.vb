@@ -100,6 +100,8 @@ Public Class Form1
     Dim DS_Buffer(6) As DxVBLib.DirectSoundBuffer
     Dim bufDesc1, bufDesc2, bufDesc3, bufDesc4, bufDesc5, bufDesc6 As DxVBLib.DSBUFFERDESC
     Dim wavFmt1, wavFmt2, wavFmt3, wavFmt4, wavFmt5, wavFmt6 As DxVBLib.WAVEFORMATEX
+    ' BltFast flags that skip source pixels matching the color key.
+    Private Const KEYED_BLTFAST As DxVBLib.CONST_DDBLTFASTFLAGS = DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT
 
     '初期化処理
     Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -1266,7 +1268,7 @@ Public Class Form1
                         r1.Right = r1.Left + 48
                         r2.Left = haiti(i, j) * 48
                         r2.Right = r2.Left + 48
-                        SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                        SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, KEYED_BLTFAST)
                     Next
                 Next
             ElseIf delfg = 1 Then
@@ -1357,9 +1359,9 @@ Public Class Form1
                     r.Left = 381
                     r.Top = 234
                     ck2 = 28
-                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, KEYED_BLTFAST)
                     ck2 = 29
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                     ck2 = 30
                 ElseIf Pos_X > 240 And Pos_X < 396 And Pos_Y > 298 And Pos_Y < 348 Then
                     ck2 = 31
@@ -1369,9 +1371,9 @@ Public Class Form1
                     r.Left = 396
                     r.Top = 298
                     ck2 = 33
-                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, KEYED_BLTFAST)
                     ck2 = 34
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                     ck2 = 35
                 ElseIf Pos_X > 271 And Pos_X < 362 And Pos_Y > 362 And Pos_Y < 412 Then
                     ck2 = 36
@@ -1381,9 +1383,9 @@ Public Class Form1
                     r.Left = 362
                     r.Top = 362
                     ck2 = 38
-                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r1.Left, r1.Top, ChipDD, r2, KEYED_BLTFAST)
                     ck2 = 39
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                 End If
             End If
 
@@ -1470,7 +1472,7 @@ Public Class Form1
                         End If
                         r2.Left = haiti(i, j) * 48
                         r2.Right = r2.Left + 48
-                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                     Next
                 Next
                 ' The move takes 48 / ScrollStep = 6 frames and ends only when ScrollStep * Count
@@ -1503,7 +1505,7 @@ Public Class Form1
                         End If
                         r2.Left = haiti(i, j) * 48
                         r2.Right = r2.Left + 48
-                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                        SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                     Next
                 Next
                 If ScrollStep * Count = 48 Then
@@ -1546,7 +1548,7 @@ Public Class Form1
                     r.Left = i * 48 + 37
                     r2.Left = haiti(i, j) * 48
                     r2.Right = r2.Left + 48
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                 End If
             Next
         Next
@@ -1585,7 +1587,7 @@ Public Class Form1
                 If BallMove(i, j) <> 0 Then
                     r.Top = j * 48 + 35 + (ScrollStep * Count)
                     bo = 1
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                     If ScrollStep * Count Mod 48 = 0 Then
                         BallMove(i, j) -= 1
                         If BallMove(i, j) = 0 Then
@@ -1597,7 +1599,7 @@ Public Class Form1
 
                 ElseIf els(i, j) = 0 Then
                     r.Top = j * 48 + 35
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
 
                 End If
             Next
@@ -1629,7 +1631,7 @@ Public Class Form1
                     r2.Bottom = 48
                     r.Top = 35
 
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
 
                     If ScrollStep * Count Mod 48 = 0 Then
                         FollMove(i, j) -= 1
@@ -1660,7 +1662,7 @@ Public Class Form1
                             els(i, (ScrollStep * Count) \ 48 + j - 8) = 0
                         End If
                     End If
-                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                    SecDD.BltFast(r.Left, r.Top, ChipDD, r2, KEYED_BLTFAST)
                 End If
             Next
         Next
@@ -1719,7 +1721,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, KEYED_BLTFAST)
         Next
 
         'レベル
@@ -1731,7 +1733,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, KEYED_BLTFAST)
         Next
 
         '連鎖数		
@@ -1743,7 +1745,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, KEYED_BLTFAST)
         Next
 
         ' Bomb数
@@ -1755,7 +1757,7 @@ Public Class Form1
 
             r2.Right = r2.Left + 15
             r2.Bottom = 32
-            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+            SecDD.BltFast(r.Left, r.Top, MoziDD, r2, KEYED_BLTFAST)
         Next
     End Sub
 
@@ -1777,16 +1779,16 @@ Public Class Form1
         r.Left = 816
         r.Right = 864
         r.Bottom = 48
-        SecDD.BltFast((pX * 48) + 37, (pY * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+        SecDD.BltFast((pX * 48) + 37, (pY * 48) + 35, ChipDD, r, KEYED_BLTFAST)
         r.Left = 912
         r.Right = 960
-        SecDD.BltFast((pX * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+        SecDD.BltFast((pX * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, KEYED_BLTFAST)
         r.Left = 864
         r.Right = 912
-        SecDD.BltFast(((pX + 1) * 48) + 37, (pY * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+        SecDD.BltFast(((pX + 1) * 48) + 37, (pY * 48) + 35, ChipDD, r, KEYED_BLTFAST)
         r.Left = 960
         r.Right = 1008
-        SecDD.BltFast(((pX + 1) * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+        SecDD.BltFast(((pX + 1) * 48) + 37, ((pY + 1) * 48) + 35, ChipDD, r, KEYED_BLTFAST)
     End Sub
 
     Public Sub ready_blt()
@@ -1831,7 +1833,7 @@ Public Class Form1
                     ProTimer.Start()
                 End If
         End Select
-        SecDD.BltFast(r1.Left, r1.Top, Mozi2DD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+        SecDD.BltFast(r1.Left, r1.Top, Mozi2DD, r2, KEYED_BLTFAST)
     End Sub
 
     Public Sub Break_blt()
@@ -1927,7 +1929,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, KEYED_BLTFAST)
             Next
         End If
 
@@ -1942,7 +1944,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, KEYED_BLTFAST)
             Next
         End If
 
@@ -1957,7 +1959,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, KEYED_BLTFAST)
             Next
         End If
 
@@ -1971,7 +1973,7 @@ Public Class Form1
                 r2.Right = r2.Left + 15
                 r2.Bottom = 480 - r1.Top
                 If r2.Bottom > 32 Then r2.Bottom = 32
-                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_SRCCOLORKEY Or DxVBLib.CONST_DDBLTFASTFLAGS.DDBLTFAST_WAIT)
+                SecDD.BltFast(r1.Left, r1.Top, MoziDD, r2, KEYED_BLTFAST)
             Next
         End If
 
